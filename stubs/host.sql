@@ -54,7 +54,8 @@ insert into sm_classes (class_id, class_name, table_name, super_class_id, is_tre
     (31, 'Document', 'tn_document', null, false),
     (40, 'FMEA Element', 'tn_fmea_element', null, false),
     (41, 'Failure Mode', 'tn_failure_mode', null, false),
-    (42, 'Failure Cause', 'tn_failure_cause', null, false);
+    (42, 'Failure Cause', 'tn_failure_cause', null, false),
+    (50, 'User', 'users', null, false);
 
 insert into users (object_id, login, first_name, last_name) values (1, 'admin', 'System', 'Administrator');
 

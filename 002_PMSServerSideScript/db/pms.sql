@@ -30,9 +30,11 @@ create table tn_pms (
 
 create table tn_task (object_id integer primary key);
 
--- Phase columns: pl, cd, pd, pa, pe, pp for WBS codes 1 to 6.
+-- Phase columns: pl, cd, pd, pa, pe, pp for WBS codes 1 to 6. A schedule of a division is open
+-- to the users of that division only.
 create table tn_schedule (
     object_id integer primary key,
+    cn_division varchar(80),
     cn_plan_pl_s timestamp, cn_plan_pl_e timestamp, cn_actual_pl_s timestamp, cn_actual_pl_e timestamp,
     cn_plan_cd_s timestamp, cn_plan_cd_e timestamp, cn_actual_cd_s timestamp, cn_actual_cd_e timestamp,
     cn_plan_pd_s timestamp, cn_plan_pd_e timestamp, cn_actual_pd_s timestamp, cn_actual_pd_e timestamp,
