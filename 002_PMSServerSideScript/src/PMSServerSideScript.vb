@@ -81,7 +81,7 @@ Module PMSServerSideScript
         End If
     End Function
 
-    Public Function GetProjectSchedule2(ByRef SmSession As ISmSession, ByVal TaskObject As ISmObject, ByVal ScheduleObject As ISmObject) As Integer
+    Public Function GetProjectSchedule2(ByRef SmSession As ISmSession, ByVal TaskObject As ISmObject, ByRef ScheduleObject As ISmObject) As Integer
         Dim Sql_Stmt As String
         Dim rc As DatabaseOperationResultEnum
         Dim ScheduleId As Integer
@@ -364,7 +364,7 @@ Module PMSServerSideScript
 
         Dim ParentObject As ISmObject
         Dim i As Integer
-        Dim LastObjectID As Long
+        Dim LastObjectID As Long = CurObject.ObjectId
 
         ' Rows run in ascending level order, and each UPDATE rebuilds a parent from the stored
         ' values of its children. Any child that is itself in this list must therefore be updated
@@ -437,10 +437,11 @@ Module PMSServerSideScript
             If SchUpdValue = "True" Or SchUpdValue = "TRUE" Or SchUpdValue = "true" Then
 
                 Dim PhaseCode As String
-                ' The WBS code of that same second-to-last row selects the phase. Codes 1 to 6
+                ' The WBS code of that same second-to-last row (of the object itself when it lies
+                ' right under the top ancestor) selects the phase. Codes 1 to 6
                 ' become the column-name fragment in cn_plan_xx_s, cn_plan_xx_e, cn_actual_xx_s
                 ' and cn_actual_xx_e.
-                Select Case CInt(SmSimpleQuery.QueryResult.Value("CN_WBS_CODE", SmSimpleQuery.QueryResult.RecordCount - 2))
+                Select Case CInt(If(SmSimpleQuery.QueryResult.RecordCount < 2, CurObject.Data.Value("CN_WBS_CODE"), SmSimpleQuery.QueryResult.Value("CN_WBS_CODE", SmSimpleQuery.QueryResult.RecordCount - 2)))
                     Case 1 : PhaseCode = "pl"
                     Case 2 : PhaseCode = "cd"
                     Case 3 : PhaseCode = "pd"
