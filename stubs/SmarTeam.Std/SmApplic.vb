@@ -45,7 +45,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     Public Class ISmSession
         Public ReadOnly Property USID As String = Guid.NewGuid().ToString("N")
         Public ReadOnly Property SessionName As String
-        Public ReadOnly Property GlobalData As New ISmGlobalData
+        ' Values kept for the life of the session; a name never set reads as Nothing.
+        Public ReadOnly Property GlobalData As New SmRecord
         Public ReadOnly Property Engine As New ISmEngine
         Public ReadOnly Property Database As ISmDatabase
         Public ReadOnly Property MetaInfo As ISmMetaInfo
@@ -65,22 +66,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Get
                 Return Database
             End Get
-        End Property
-    End Class
-
-    Public Class ISmGlobalData
-        Private ReadOnly Values As New Dictionary(Of String, Object)
-
-        ' A name never set reads as Nothing.
-        Public Property Value(ByVal Name As String) As Object
-            Get
-                Dim v As Object = Nothing
-                Values.TryGetValue(Name, v)
-                Return v
-            End Get
-            Set(ByVal v As Object)
-                Values(Name) = v
-            End Set
         End Property
     End Class
 
