@@ -105,15 +105,10 @@ Public Module SmHost
 
     ' The text of an attribute as the column that holds it takes it; a NULL date is DateTime.MinValue.
     Private Function Typed(ByVal Session As ISmSession, ByVal Cls As ISmClass, ByVal Name As String, ByVal Text As String) As Object
-        For Each table As String In Cls.Tables()
-            Dim type As String = Nothing
-            If Session.MetaInfo.Columns(table).TryGetValue(Name, type) Then
-                Dim v As Object = ToColumn(Text, type)
-                If IsDBNull(v) Then Return If(IsDateType(type), CObj(Date.MinValue), Nothing)
-                Return If(TypeOf v Is Long, CInt(v), v)
-            End If
-        Next
-        Return Text
+        Dim type As String = Session.MetaInfo.ColumnType(Cls, Name)
+        If type = "" Then Return Text
+        Dim v As Object = FromColumn(ToColumn(Text, type), type)
+        Return If(TypeOf v Is Long, CInt(v), v)
     End Function
 
     ' Calls the hooks of one stage in order; False after one that fails or refuses.
@@ -153,8 +148,8 @@ Public Module SmHost
                 FirstPar.Value("OBJECT_ID") = id
             Case "update", "release"
                 Dim obj As ISmObject = Retrieve(Session, Cls, CInt(Written.Value("OBJECT_ID")))
-                For Each name As String In Written.Headers.Names
-                    If Written.Values.ContainsKey(name) Then obj.Data.Value(name) = Written.Value(name)
+                For Each kv In Written.Values
+                    obj.Data.Value(kv.Key) = kv.Value
                 Next
                 If Op = "release" Then obj.Data.Value("STATE") = 3
                 obj.UpdateEx(behavior)

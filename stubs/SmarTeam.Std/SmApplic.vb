@@ -206,6 +206,15 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Classes.Find(Function(c) String.Equals(c.Name, Name, StringComparison.OrdinalIgnoreCase))
         End Function
 
+        ' The data type of a class's attribute (a writable column of one of its tables); "" when none.
+        Friend Function ColumnType(ByVal Cls As ISmClass, ByVal Name As String) As String
+            For Each table As String In Cls.Tables()
+                Dim type As String = Nothing
+                If Columns(table).TryGetValue(Name, type) Then Return type
+            Next
+            Return ""
+        End Function
+
         Friend Function ClassById(ByVal Id As Integer) As ISmClass
             Return Classes.Find(Function(c) c.ClassId = Id)
         End Function
@@ -385,20 +394,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             If rows.RecordCount = 0 Then Return False
             Data = New SmRecord
             For Each name As String In rows.Headers.Names
-                Dim v As Object = rows.Value(name, 0)
-                If IsDBNull(v) Then v = If(IsDateType(ColumnType(name)), CObj(Date.MinValue), Nothing)
-                Data.Value(name) = v
+                Data.Value(name) = FromColumn(rows.Value(name, 0), Session.MetaInfo.ColumnType(SmClass, name))
             Next
             Stored = New Dictionary(Of String, Object)(Data.Values, StringComparer.OrdinalIgnoreCase)
             Return True
-        End Function
-
-        Private Function ColumnType(ByVal Name As String) As String
-            For Each table As String In SmClass.Tables()
-                Dim type As String = Nothing
-                If Session.MetaInfo.Columns(table).TryGetValue(Name, type) Then Return type
-            Next
-            Return ""
         End Function
 
         Public Sub Retrieve()
@@ -505,6 +504,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Case "boolean" : Return Convert.ToBoolean(v, inv)
                 Case Else : Return Convert.ToString(v, inv)
             End Select
+        End Function
+
+        ' A column's value as records hold it: a NULL date is DateTime.MinValue, any other NULL Nothing.
+        Friend Function FromColumn(ByVal v As Object, ByVal DataType As String) As Object
+            If Not IsDBNull(v) Then Return v
+            Return If(IsDateType(DataType), CObj(Date.MinValue), Nothing)
         End Function
 
         ' A setting from the application's configuration (web.config), else from the environment.
