@@ -591,12 +591,14 @@ EndFunction:
         SmSimpleQuery.SelectStatement = Sql_Stmt
         SmSimpleQuery.Run()
         ' A negative highest sibling code counts as no sibling yet and gives "01". Otherwise the
-        ' next code is the highest plus one, padded to at least two digits: a highest of 7 gives
-        ' "08", and 99 gives "100".
+        ' next code is the highest sibling's own part (what follows a non-negative parent code) plus
+        ' one, padded to at least two digits: a highest of 7 gives "08", and 99 gives "100".
         If SmSimpleQuery.QueryResult.ValueAsInteger("CN_WBS_CODE", 0) < 0 Then
             WbsCode = "01"
         Else
-            WbsCode = Format(SmSimpleQuery.QueryResult.ValueAsInteger("CN_WBS_CODE", 0) + 1, "00")
+            WbsCode = SmSimpleQuery.QueryResult.ValueAsString("CN_WBS_CODE", 0)
+            If pParentObject.Data.ValueAsInteger("CN_WBS_CODE") >= 0 Then WbsCode = Mid(WbsCode, Len(pParentObject.Data.ValueAsString("CN_WBS_CODE")) + 1)
+            WbsCode = Format(CInt(WbsCode) + 1, "00")
         End If
 
         ' A child of a parent with a negative code gets the bare code. Otherwise the parent's code

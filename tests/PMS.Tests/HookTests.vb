@@ -170,6 +170,10 @@ Public Class HookTests
         Assert.Equal("02", Pms(session, child, "cn_wbs_code"))
         Assert.Equal(1, Rows(session, "select object_id from pms_tree where object_id2 = " & child & " and object_id1 in (" & String.Join(",", others) & ")").RecordCount)
         Assert.Equal(100D, Pms(session, ids(0), "cn_cost"))
+        ' Under P (01, over 0101 and 0102) the next code counts on from 02.
+        Dim third As Integer = Add(session, "Task")
+        Run(session, "link", "PMS Tree", "Task", CStr(ids(1)), "Task", CStr(third), "--after=After_Add_PMSTree")
+        Assert.Equal("0103", Pms(session, third, "cn_wbs_code"))
     End Sub
 
     ' Job 11: the schedule is rebuilt from P, the parent of the removed link.
