@@ -1,13 +1,15 @@
-' Stand-in for the PDM host program. It opens a session, performs ONE operation on an object or a
-' link, and calls the hook functions named on its command line before, instead of or after that
-' operation, in that one session, the way the host calls registered hooks. It prints each hook's
-' result and the record it returned (ThirdPar), or its error message.
+' Stand-in for the PDM host program. It opens a session, performs one operation on an object or a
+' link, or several separated by a lone --then, and calls the hook functions named for each
+' operation before, instead of or after it, in that one session, the way the host calls registered
+' hooks. It prints each hook's result and the record it returned (ThirdPar), or its error message;
+' a failing operation ends the run.
 '
 '   SmHost add <class> [ATTR=value ...] [hooks]
 '   SmHost update|delete|revise|release <class> <object id> [ATTR=value ...] [hooks]
 '   SmHost link <link class> <class 1> <object id 1> <class 2> <object id 2> [ATTR=value ...] [hooks]
 '   SmHost unlink <link class> <link object id> [hooks]
 '   hooks: --before=Name --instead=Name --after=Name, each as often as needed
+'   SmHost <operation> [hooks] --then <operation> [hooks] ...
 '
 ' FirstPar carries CLASS_ID, OBJECT_ID (after an add, for the after hooks) and the attributes given;
 ' a link's record also carries CLASS_ID1, OBJECT_ID1, CLASS_ID2, OBJECT_ID2 and, for a tree link,
@@ -27,7 +29,18 @@ Public Module SmHost
 
     Public Function Main(ByVal Args() As String) As Integer
         Try
-            Return Run(New ISmSession(Setting("PMS_LOGIN", "admin")), Args)
+            Dim session As New ISmSession(Setting("PMS_LOGIN", "admin"))
+            Dim words As New List(Of String)
+            For Each arg As String In Args.Concat({"--then"})
+                If arg <> "--then" Then
+                    words.Add(arg)
+                ElseIf Run(session, words.ToArray()) <> 0 Then
+                    Return 1
+                Else
+                    words.Clear()
+                End If
+            Next
+            Return 0
         Catch ex As Exception
             Console.WriteLine("error: " & ex.Message)
             Return 1
