@@ -161,9 +161,7 @@ Public Module SmHost
                 FirstPar.Value("OBJECT_ID") = id
             Case "update", "release"
                 Dim obj As ISmObject = Retrieve(Session, Cls, CInt(Written.Value("OBJECT_ID")))
-                For Each kv In Written.Values
-                    obj.Data.Value(kv.Key) = kv.Value
-                Next
+                obj.Data.SetValues(Written)
                 If Op = "release" Then obj.Data.Value("STATE") = 3
                 obj.UpdateEx(behavior)
             Case "delete", "unlink"

@@ -339,9 +339,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim c As ISmClass = Session.MetaInfo.ClassById(CInt(Record.Value("CLASS_ID")))
             If c Is Nothing Then Return Nothing
             Dim data As New SmRecord
-            For Each kv In Record.Values
-                data.Value(kv.Key) = kv.Value
-            Next
+            data.SetValues(Record)
             Return New ISmObject(Session, c, CInt(Record.Value("OBJECT_ID")), data)
         End Function
     End Class

@@ -32,6 +32,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
             Me.Headers = Headers
         End Sub
 
+        ' Sets each value of Source in this record.
+        Friend Sub SetValues(ByVal Source As SmRecord)
+            For Each kv In Source.Values
+                Value(kv.Key) = kv.Value
+            Next
+        End Sub
+
         ' A name that the record does not hold reads as Nothing; writing it adds the header.
         Public Property Value(ByVal Name As String) As Object
             Get
@@ -111,11 +118,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         ' Adds a record holding the values of Source.
         Friend Function AddRecord(Optional ByVal Source As SmRecord = Nothing) As SmRecord
             Dim r As New SmRecord(Headers)
-            If Source IsNot Nothing Then
-                For Each kv In Source.Values
-                    r.Value(kv.Key) = kv.Value
-                Next
-            End If
+            If Source IsNot Nothing Then r.SetValues(Source)
             Records.Add(r)
             Return r
         End Function
