@@ -12,10 +12,13 @@ Module FMEA
         Dim ptrObjOfFMEA As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
         Dim iSev, iOcc, iDet As Integer
-        ' The update hook reads function, lookups and ratings from the stored entry, not from the
-        ' values in FirstPar. The entry is found by CLASS_ID and OBJECT_ID in the first incoming
-        ' record.
+        ' The update hook reads function, lookups and ratings from the stored entry, found by
+        ' CLASS_ID and OBJECT_ID in the first incoming record, each replaced by the value that
+        ' FirstPar brings for it.
         ptrObjOfFMEA = SmSession.ObjectStore.RetrieveObject(FirstPar.ValueAsInteger("CLASS_ID", 0), FirstPar.ValueAsInteger("OBJECT_ID", 0))
+        For Each sName As String In New String() {"CN_FUNCTION", "CN_FAILURE_MODE", "CN_FAILURE_CAUSE", "CN_SEV", "CN_OCC", "CN_DET", "CN_REV_SEV", "CN_REV_OCC", "CN_REV_DET"}
+            If FirstPar.GetRecord(0).Headers.HeaderExists(sName) Then ptrObjOfFMEA.Data.Value(sName) = FirstPar.GetRecord(0).Value(sName)
+        Next
 
 
         ' These columns are added to FirstPar when the caller did not send them, so the

@@ -135,12 +135,12 @@ Module PMS
         End If
 
         ' Plan and result ranges are checked separately. A start after its end aborts the update
-        ' with the translated message.
+        ' with the translated message; an unset result end (DateTime.MinValue) is not checked.
         If (tmpPlanStart > tmpPlanEnd) Then
             Throw New Exception(MyNlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLLICENSE", "End date can't be earlier than start date") & " : ")
         End If
 
-        If (tmpResultStart > tmpResultEnd) Then
+        If (tmpResultStart > tmpResultEnd AndAlso tmpResultEnd > DateTime.MinValue) Then
             Throw New Exception(MyNlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLLICENSE", "End date can't be earlier than start date") & " : ")
         End If
 
@@ -629,11 +629,9 @@ Module PMS
         ppstQuery.Run()
 
         rCnt = ppstQuery.QueryResult.RecordCount
-        ' All but the last returned row are unlinked, so Par keeps Son and one other parent, and a
-        ' single row unlinks nothing. The query has no ORDER BY, so which parent is kept depends
-        ' on the order the database returns the rows.
+        ' Every returned row is unlinked, so Son stays Par's only parent.
         If rCnt > 0 Then
-            For i = 0 To rCnt - 2
+            For i = 0 To rCnt - 1
                 oPST = SmSession.ObjectStore.RetrieveObject(ppstQuery.QueryResult.Value("CLASS_ID", i), ppstQuery.QueryResult.Value("PAR_OBJECT_ID", i))
                 Par.UnlinkParentEx(0, oPST, Beh)
             Next
@@ -706,7 +704,11 @@ Module PMS
 
         Dim obj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
-        ' Values saved by Before_Delete_PMSTree for this session.
+        ' Values saved by Before_Delete_PMSTree for this session; with no parent kept, there is
+        ' nothing to roll up.
+        If SmSession.GlobalData.Value("M1PAR_OBJECT_ID") = "" Then
+            Return 0
+        End If
         obj = SmSession.ObjectStore.RetrieveObject(SmSession.GlobalData.Value("M1PAR_CLASS_ID"), SmSession.GlobalData.Value("M1PAR_OBJECT_ID"))
 
         Propagation3(SmSession, obj, obj.ClassId)

@@ -181,8 +181,8 @@ Module PMSServerSideScript
             Sql_Stmt = Sql_Stmt & ", convert( datetime, '" & Format(EndDate, "yyyy-MM-dd") & "', 120) ) AS DURATION from dual"
         ElseIf SmSession.Database.DatabaseType = 2 Then
             Sql_Stmt = "SELECT get_duration( " & ObjectId
-            Sql_Stmt = Sql_Stmt & ", to_date('" & Format(StartDate, "yyyy-MM-dd") & "') "
-            Sql_Stmt = Sql_Stmt & ", to_date('" & Format(EndDate, "yyyy-MM-dd") & "')) AS DURATION from dual"
+            Sql_Stmt = Sql_Stmt & ", to_date('" & Format(StartDate, "yyyy-MM-dd") & "', 'YYYY-MM-DD') "
+            Sql_Stmt = Sql_Stmt & ", to_date('" & Format(EndDate, "yyyy-MM-dd") & "', 'YYYY-MM-DD')) AS DURATION from dual"
         Else
             Throw New Exception("SmartProject supports Oracle ans MS SQL Server only")
         End If
@@ -214,7 +214,7 @@ Module PMSServerSideScript
             Sql_Stmt = Sql_Stmt & ", " & Duration & ") enddate from dual"
         ElseIf SmSession.Database.DatabaseType = 2 Then
             Sql_Stmt = "SELECT get_end_date( " & ObjectId
-            Sql_Stmt = Sql_Stmt & ", to_date('" & Format(StartDate, "yyyy-MM-dd") & "')"
+            Sql_Stmt = Sql_Stmt & ", to_date('" & Format(StartDate, "yyyy-MM-dd") & "', 'YYYY-MM-DD')"
             Sql_Stmt = Sql_Stmt & ", " & Duration & ") enddate from dual"
         Else
             Throw New Exception("SmartProject supports Oracle ans MS SQL Server only")
@@ -278,10 +278,10 @@ Module PMSServerSideScript
     End Function
 
     Public Function S2D(ByVal ss As String) As Date
-        ' Blank or whitespace input is replaced by "0" before CDate, so CDate never receives an
-        ' empty string.
+        ' Blank or whitespace input is replaced by the unset date before CDate, so CDate never
+        ' receives an empty string.
         If Trim(ss) = "" Then
-            ss = "0"
+            ss = "0001-01-01"
         End If
         S2D = CDate(ss)
     End Function
@@ -448,10 +448,8 @@ Module PMSServerSideScript
                     Case 4 : PhaseCode = "pa"
                     Case 5 : PhaseCode = "pe"
                     Case 6 : PhaseCode = "pp"
-                    ' Any other code jumps straight to EndFunction. This skips the dependent-link
-                    ' update, the temp-record cleanup and the explicit result, so the function
-                    ' returns the Integer default 0.
-                    Case Else : GoTo EndFunction
+                    ' Any other code skips only the phase update.
+                    Case Else : GoTo EndPhase
                 End Select
                 If SmSession.Database.DatabaseType = 4 Then
                     Sql_Stmt = "update tn_schedule set"
@@ -480,6 +478,7 @@ Module PMSServerSideScript
                 SmSession.DatabaseConnection.TransactionCommit()
             End If
         End If
+EndPhase:
 
         ' The top ancestor is re-read after the roll-up SQL has committed, so its Data reflects
         ' the new totals.

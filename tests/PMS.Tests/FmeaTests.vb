@@ -19,7 +19,8 @@ Public Class FmeaTests
         Assert.Equal(0, row.Value("cn_rev_rpn", 0))
     End Sub
 
-    ' Job 15: from the stored element; with no failure cause, neither it nor its dash is there.
+    ' Job 15: from the stored element and the values the update brings; with no failure cause,
+    ' neither it nor its dash is there.
     <Fact>
     Public Sub Before_Update_FMEAElement_Describes_And_Rates_The_Stored_Element()
         Dim session = NewSession()
@@ -31,6 +32,10 @@ Public Class FmeaTests
         Assert.Equal("Valve-Crack", row.Value("tdm_description", 0))
         Assert.Equal(40, row.Value("cn_rpn", 0))
         Assert.Equal(4, row.Value("cn_rev_rpn", 0))
+        Run(session, "update", "FMEA Element", CStr(element), "CN_FUNCTION=Gate", "CN_OCC=3", "--before=Before_Update_FMEAElement")
+        row = Rows(session, "select tdm_description, cn_rpn from tn_fmea_element where object_id = " & element)
+        Assert.Equal("Gate-Crack", row.Value("tdm_description", 0))
+        Assert.Equal(60, row.Value("cn_rpn", 0))
     End Sub
 
 End Class

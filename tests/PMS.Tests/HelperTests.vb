@@ -25,6 +25,13 @@ Public Class HelperTests
         Assert.Equal(10.0F, GetDuration(session, 0, #1/5/2026#, #1/16/2026#))
         Assert.Equal(#1/9/2026#, GetEndDate(session, 0, #1/5/2026#, 5))
         Assert.Equal(#1/12/2026#, GetEndDate(session, 0, #1/9/2026#, 2))
+        ' Under Oracle's default session date format too.
+        Dim db As String = Environment.GetEnvironmentVariable("PMS_DB")
+        Environment.SetEnvironmentVariable("PMS_DB", If(db, "Host=localhost;Username=pms;Password=pms;Database=pms") & ";Options=-c orafce.nls_date_format=DD-MON-YY")
+        Dim oracle = NewSession()
+        Environment.SetEnvironmentVariable("PMS_DB", db)
+        Assert.Equal(10.0F, GetDuration(oracle, 0, #1/5/2026#, #1/16/2026#))
+        Assert.Equal(#1/9/2026#, GetEndDate(oracle, 0, #1/5/2026#, 5))
     End Sub
 
     <Fact>
@@ -64,6 +71,7 @@ Public Class HelperTests
     Public Sub Date_Helpers_Drop_The_Time_Of_Day()
         Assert.Equal("2026-01-05", D2S(#1/5/2026 1:45:00 PM#))
         Assert.Equal(#1/5/2026#, S2D("2026-01-05"))
+        Assert.Equal(Date.MinValue, S2D(" "))
         Assert.Equal(#1/5/2026#, RefineDate(#1/5/2026 1:45:00 PM#))
     End Sub
 

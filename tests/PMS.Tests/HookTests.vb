@@ -53,6 +53,9 @@ Public Class HookTests
                         Run(session, "update", "Task", CStr(t), "CN_RESULT_START=2026-01-08", "CN_RESULT_END=2026-01-07", "--before=Before_Update_PMS"))
         Assert.Equal(#1/5/2026#, Pms(session, t, "cn_plan_start"))
         Assert.Equal(DBNull.Value, Pms(session, t, "cn_result_end"))
+        ' A started task whose result end is still unset is not refused.
+        Run(session, "update", "Task", CStr(t), "CN_RESULT_START=2026-01-08", "--before=Before_Update_PMS")
+        Assert.Equal(0, LastCode)
     End Sub
 
     ' Job 5: T1 at 50 % and T2 at 100 % give 60 x 50 % + 40 x 100 % = 70 % on P and on the schedule.
@@ -90,6 +93,11 @@ Public Class HookTests
         Run(session, "update", "Task", CStr(ids(1)), "CN_WBS_CODE=02", "CN_PLAN_START=2026-02-02", "--after=After_Update_Task")
         Assert.Equal(0, LastCode)
         Assert.Equal(#2/2/2026#, Rows(session, "select cn_plan_cd_s from tn_schedule where object_id = " & ids(0)).Value("cn_plan_cd_s", 0))
+        ' A code outside 1 to 6 fills no phase columns; the dependent objects still take the cost.
+        Dim dependent As Integer = Add(session, "Task")
+        Link(session, "PMS Dependent Of", "Task", dependent, "Schedule", ids(0))
+        Run(session, "update", "Task", CStr(ids(1)), "CN_WBS_CODE=07", "CN_COST=200", "--after=After_Update_Task")
+        Assert.Equal(200D, Pms(session, dependent, "cn_cost"))
     End Sub
 
     ' Job 6
@@ -168,7 +176,7 @@ Public Class HookTests
         Assert.Equal(ids(0), Pms(session, child, "cn_ref_pms_id"))
         Assert.Equal(5, Pms(session, child, "cn_project_id"))
         Assert.Equal("02", Pms(session, child, "cn_wbs_code"))
-        Assert.Equal(1, Rows(session, "select object_id from pms_tree where object_id2 = " & child & " and object_id1 in (" & String.Join(",", others) & ")").RecordCount)
+        Assert.Equal(0, Rows(session, "select object_id from pms_tree where object_id2 = " & child & " and object_id1 in (" & String.Join(",", others) & ")").RecordCount)
         Assert.Equal(100D, Pms(session, ids(0), "cn_cost"))
         ' Under P (01, over 0101 and 0102) the next code counts on from 02.
         Dim third As Integer = Add(session, "Task")
