@@ -231,7 +231,7 @@ Public Class CostSummary
                 ' With no rows the page exits before binding, so the repeater stays empty and
                 ' dtOutput is put in neither ViewState nor Session.
                 If sList.RecordCount < 1 Then
-                    Page.ClientScript.RegisterStartupScript(GetType(System.String), "SmScript", "There is no child.")
+                    Page.ClientScript.RegisterStartupScript(GetType(System.String), "SmNoChild", "<script language='javascript'>alert('There is no child.');</script>")
                     Exit Sub
                 End If
 
@@ -279,7 +279,7 @@ Public Class CostSummary
 
                     ' Null and empty names both end up as an empty task name.
                     If IsDBNull(SimpleQ.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i)) _
-                    Or SimpleQ.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i) = "" Then
+                    OrElse SimpleQ.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i) = "" Then
                         dr("Task Name") = ""
                         MMRecordList.ValueAsString("TASK_NAME", counter) = ""
                     Else
