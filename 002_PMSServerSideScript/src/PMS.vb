@@ -271,9 +271,9 @@ Module PMS
         Dim taskclassid As Integer
         taskclassid = SmSession.MetaInfo.SmClassByName("Task").ClassId
 
-        Dim query1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
-        query1 = SmSession.ObjectStore.NewSimpleQuery()
-        query1.RunQueryMode = 1
+        Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
+        query = SmSession.ObjectStore.NewSimpleQuery()
+        query.RunQueryMode = 1
 
         Dim sqlstr As String
 
@@ -312,14 +312,14 @@ Module PMS
         Dim lngObjId As Long
         Dim oSon As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
-        query1.SelectStatement = sqlstr
-        query1.Run()
+        query.SelectStatement = sqlstr
+        query.Run()
 
-        RecordCount = query1.QueryResult.RecordCount
+        RecordCount = query.QueryResult.RecordCount
         If RecordCount > 0 Then
             For RowIndex = 0 To RecordCount - 1
-                ClassId = query1.QueryResult.Value("SON_CLASS_ID", RowIndex)
-                lngObjId = query1.QueryResult.Value("SON_OBJECT_ID", RowIndex)
+                ClassId = query.QueryResult.Value("SON_CLASS_ID", RowIndex)
+                lngObjId = query.QueryResult.Value("SON_OBJECT_ID", RowIndex)
 
                 oSon = SmSession.ObjectStore.RetrieveObject(ClassId, lngObjId)
                 ' Rows whose object can no longer be retrieved are skipped.
@@ -342,7 +342,7 @@ Module PMS
 
                 End If
             Next
-            query1.QueryResult.Clear()
+            query.QueryResult.Clear()
         End If
 
         RootObject.DeleteChildrenEx(, Beh)
@@ -564,9 +564,9 @@ Module PMS
     End Function
 
     ''' <summary>
-    ''' By the code, Son is the link's object 1 (read with PAR_CLASS_ID) and Par is object 2 (read
-    ''' with SON_CLASS_ID). Son becomes non-leaf, and Par takes over its reference PMS id and
-    ''' project id.
+    ''' Par is the link's object 1, its parent (read with PAR_CLASS_ID), and Son is object 2, its
+    ''' child (read with SON_CLASS_ID). Par becomes non-leaf, and Son takes over its reference PMS id
+    ''' and project id.
     ''' </summary>
     Public Function After_Add_PMSTree _
         (ByVal SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession, _
@@ -587,57 +587,57 @@ Module PMS
         Beh.CheckAuthorization = False
         Beh.InvokeScripts = False
 
-        Dim Son, Par As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+        Dim Par, Son As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
-        Son = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("PAR_CLASS_ID", 0), FirstPar.Value("OBJECT_ID1", 0))
-        Son.Retrieve()
-
-        Par = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("SON_CLASS_ID", 0), FirstPar.Value("OBJECT_ID2", 0))
+        Par = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("PAR_CLASS_ID", 0), FirstPar.Value("OBJECT_ID1", 0))
         Par.Retrieve()
 
-        Son.Data.Value("CN_IS_LEAF") = False
-        ' A negative CN_REF_PMS_ID is replaced by Son's own id, and Par below takes over that id.
-        If Son.Data.Value("CN_REF_PMS_ID") < 0 Then
-            Son.Data.Value("CN_REF_PMS_ID") = Son.ObjectId
+        Son = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("SON_CLASS_ID", 0), FirstPar.Value("OBJECT_ID2", 0))
+        Son.Retrieve()
+
+        Par.Data.Value("CN_IS_LEAF") = False
+        ' A negative CN_REF_PMS_ID is replaced by Par's own id, and Son below takes over that id.
+        If Par.Data.Value("CN_REF_PMS_ID") < 0 Then
+            Par.Data.Value("CN_REF_PMS_ID") = Par.ObjectId
         End If
-        Son.UpdateEx(Beh)
-
-        ''Son의 WBS Code를 생성하기 위해 Par - OBJECT_ID2를 사용.
-        SetWbsCode(SmSession, Son, Par)
-
-        Par.Data.Value("CN_REF_PMS_ID") = Son.Data.Value("CN_REF_PMS_ID")
-        Par.Data.Value("CN_PROJECT_ID") = Son.Data.Value("CN_PROJECT_ID")
         Par.UpdateEx(Beh)
 
-        Dim oPST As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
-        Dim ppstQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
-        Dim ppstStr As String
+        ''Son의 WBS Code를 생성하기 위해 Son - OBJECT_ID2를 사용.
+        SetWbsCode(SmSession, Par, Son)
+
+        Son.Data.Value("CN_REF_PMS_ID") = Par.Data.Value("CN_REF_PMS_ID")
+        Son.Data.Value("CN_PROJECT_ID") = Par.Data.Value("CN_PROJECT_ID")
+        Son.UpdateEx(Beh)
+
+        Dim oOtherPar As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+        Dim otherParQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
+        Dim otherParStr As String
         Dim i, rCnt As Integer
         Dim strDbTable As String = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
 
-        ppstQuery = SmSession.ObjectStore.NewSimpleQuery()
-        ppstQuery.RunQueryMode = 1
+        otherParQuery = SmSession.ObjectStore.NewSimpleQuery()
+        otherParQuery.RunQueryMode = 1
 
-        ' Finds Par's other parents in pms_tree besides Son.
-        ppstStr = "select a.par_object_id, b.class_id from pms_tree a, " & strDbTable & " b"
-        ppstStr = ppstStr & " where a.son_object_id = " & Par.ObjectId
-        ppstStr = ppstStr & " and a.par_object_id = b.object_id and a.par_object_id <> " & Son.ObjectId
+        ' Finds Son's other parents in pms_tree besides Par.
+        otherParStr = "select a.par_object_id, b.class_id from pms_tree a, " & strDbTable & " b"
+        otherParStr = otherParStr & " where a.son_object_id = " & Son.ObjectId
+        otherParStr = otherParStr & " and a.par_object_id = b.object_id and a.par_object_id <> " & Par.ObjectId
 
-        ppstQuery.SelectStatement = ppstStr
+        otherParQuery.SelectStatement = otherParStr
 
 
-        ppstQuery.Run()
+        otherParQuery.Run()
 
-        rCnt = ppstQuery.QueryResult.RecordCount
-        ' Every returned row is unlinked, so Son stays Par's only parent.
+        rCnt = otherParQuery.QueryResult.RecordCount
+        ' Every returned row is unlinked, so Par stays Son's only parent.
         If rCnt > 0 Then
             For i = 0 To rCnt - 1
-                oPST = SmSession.ObjectStore.RetrieveObject(ppstQuery.QueryResult.Value("CLASS_ID", i), ppstQuery.QueryResult.Value("PAR_OBJECT_ID", i))
-                Par.UnlinkParentEx(0, oPST, Beh)
+                oOtherPar = SmSession.ObjectStore.RetrieveObject(otherParQuery.QueryResult.Value("CLASS_ID", i), otherParQuery.QueryResult.Value("PAR_OBJECT_ID", i))
+                Son.UnlinkParentEx(0, oOtherPar, Beh)
             Next
         End If
-        ppstQuery.QueryResult.Clear()
-        ppstQuery = Nothing
+        otherParQuery.QueryResult.Clear()
+        otherParQuery = Nothing
 
         ''##Progress
         Dim obj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
@@ -664,7 +664,7 @@ Module PMS
         ByVal ThirdPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList) _
         As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
 
-        Dim oTree, oM1Par, oM1Son As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+        Dim oTree, oM1Par, oM1Link As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
         oTree = SmSession.ObjectStore.ObjectFromData(FirstPar.GetRecord(0), True)
         If oTree Is Nothing Then
@@ -672,8 +672,8 @@ Module PMS
         End If
 
 
-        oM1Son = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("CLASS_ID", 0), FirstPar.Value("OBJECT_ID", 0))
-        oM1Par = SmSession.ObjectStore.RetrieveObject(oM1Son.Value("CLASS_ID1"), oM1Son.Value("OBJECT_ID1"))
+        oM1Link = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("CLASS_ID", 0), FirstPar.Value("OBJECT_ID", 0))
+        oM1Par = SmSession.ObjectStore.RetrieveObject(oM1Link.Value("CLASS_ID1"), oM1Link.Value("OBJECT_ID1"))
 
         If oM1Par Is Nothing Then
             SmSession.GlobalData.Value("M1PAR_OBJECT_ID") = ""
