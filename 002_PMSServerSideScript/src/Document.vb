@@ -12,17 +12,17 @@ Module Document
         Behavior.ConfirmOperations = ConfirmOperationEnum.CnfPropagate
         ' Scripts are off so this update of the item fires no hooks.
         Behavior.InvokeScripts = False
-        Dim Id As ISmObject = SmSession.ObjectStore.RetrieveObject(CShort(FirstPar.ValueAsInteger("CLASS_ID", 0)), FirstPar.ValueAsInteger("OBJECT_ID", 0))
-        Dim def As ISmQueryDefinition = Id.ObjectStore.NewQueryDefinition
-        Dim select1 = def.Select
+        Dim DocObject As ISmObject = SmSession.ObjectStore.RetrieveObject(CShort(FirstPar.ValueAsInteger("CLASS_ID", 0)), FirstPar.ValueAsInteger("OBJECT_ID", 0))
+        Dim def As ISmQueryDefinition = DocObject.ObjectStore.NewQueryDefinition
+        Dim selects = def.Select
         Dim roles = def.Roles
         roles.Add(pmsClass.ClassId, "S")
         ' The role aliases "S" and "L" name the item and the link in the selects below.
         roles.Add(progressReportRelationClass.ClassId, "L")
-        select1.Add("CN_PROGRESS", "S", False)
-        select1.Add("CN_RESULT_END", "S", False)
-        select1.Add("CN_WEIGHT", "L", False)
-        Dim compObjs As ISmCompositeObjects = Id.RetrieveRelationsAndLinks(def)
+        selects.Add("CN_PROGRESS", "S", False)
+        selects.Add("CN_RESULT_END", "S", False)
+        selects.Add("CN_WEIGHT", "L", False)
+        Dim compObjs As ISmCompositeObjects = DocObject.RetrieveRelationsAndLinks(def)
         For index As Integer = 0 To compObjs.Count - 1
             Dim compObj As ISmCompositeObject = compObjs(index)
             Dim oFeedObj As ISmObject = compObj.ItemByClassId(progressReportRelationClass.ClassId)
@@ -36,9 +36,9 @@ Module Document
             Dim obj As ISmObject = SmSession.ObjectStore.RetrieveObject(pmsDummyObj.ClassId, pmsDummyObj.ObjectId)
             ' Sums above 100 are capped, and the GoTo skips the plain sum. For example, 90 + 20
             ' gives 100, while 80 + 20 = 100 is stored by the next line unchanged.
-            If pmsDummyObj.Data.Value("CN_PROGRESS") + oFeedObj.Data.Value("CN_WEIGHT") > 100 Then obj.Data.Value("CN_PROGRESS") = 100 : GoTo BBB
+            If pmsDummyObj.Data.Value("CN_PROGRESS") + oFeedObj.Data.Value("CN_WEIGHT") > 100 Then obj.Data.Value("CN_PROGRESS") = 100 : GoTo ResultEnd
             obj.Data.Value("CN_PROGRESS") = pmsDummyObj.Data.Value("CN_PROGRESS") + oFeedObj.Data.Value("CN_WEIGHT")
-BBB:
+ResultEnd:
             obj.Data.ValueAsDate("CN_RESULT_END") = Now.ToOADate
             obj.UpdateEx(Behavior)
             Propagation3(SmSession, obj, obj.ClassId)

@@ -5,10 +5,10 @@ Module FMEA
     Public Function Before_Update_FMEAElement(ByVal SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession, ByVal ClassId As Integer, ByVal Operation As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmOperation, ByVal Stage As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.HookStageEnum, ByVal Str As String, ByVal FirstPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList, ByVal SecondPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList, ByVal ThirdPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Dim ptrObj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
         Dim FMClass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
-        Dim FCLass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
+        Dim FCClass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
 
         FMClass = SmSession.MetaInfo.SmClassByName(GetAPQPRealName(SmSession, "FAILURE_MODE_LOOKUP"))
-        FCLass = SmSession.MetaInfo.SmClassByName(GetAPQPRealName(SmSession, "FAILURE_CAUSE_LOOKUP"))
+        FCClass = SmSession.MetaInfo.SmClassByName(GetAPQPRealName(SmSession, "FAILURE_CAUSE_LOOKUP"))
         Dim ptrObjOfFMEA As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
         Dim iSev, iOcc, iDet As Integer
@@ -43,7 +43,7 @@ Module FMEA
         If Not ptrObj Is Nothing Then
             FirstPar.GetRecord(0).ValueAsString("TDM_DESCRIPTION") += "-" & ptrObj.Data.Value("TDM_DESCRIPTION")
         End If
-        ptrObj = SmSession.ObjectStore.RetrieveObject(FCLass.ClassId, ptrObjOfFMEA.Data.Value("CN_FAILURE_CAUSE"))
+        ptrObj = SmSession.ObjectStore.RetrieveObject(FCClass.ClassId, ptrObjOfFMEA.Data.Value("CN_FAILURE_CAUSE"))
         If Not ptrObj Is Nothing Then
             FirstPar.GetRecord(0).ValueAsString("TDM_DESCRIPTION") += "-" & ptrObj.Data.Value("TDM_DESCRIPTION")
         End If
@@ -109,9 +109,9 @@ Module FMEA
     Public Function Before_Add_FMEAElement(ByVal SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession, ByVal ClassId As Integer, ByVal Operation As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmOperation, ByVal Stage As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.HookStageEnum, ByVal Str As String, ByVal FirstPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList, ByVal SecondPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList, ByVal ThirdPar As SmarTeam.Std.Interop.SmarTeam.SmRecList.SmRecordList) As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Dim ptrObj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
         Dim FMClass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
-        Dim FCLass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
+        Dim FCClass As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass
         FMClass = SmSession.MetaInfo.SmClassByName(GetAPQPRealName(SmSession, "FAILURE_MODE_LOOKUP"))
-        FCLass = SmSession.MetaInfo.SmClassByName(GetAPQPRealName(SmSession, "FAILURE_CAUSE_LOOKUP"))
+        FCClass = SmSession.MetaInfo.SmClassByName(GetAPQPRealName(SmSession, "FAILURE_CAUSE_LOOKUP"))
         Dim iSev, iOcc, iDet As Integer
 
 
@@ -131,7 +131,7 @@ Module FMEA
         If Not ptrObj Is Nothing Then
             FirstPar.GetRecord(0).ValueAsString("TDM_DESCRIPTION") += "-" & ptrObj.Data.Value("TDM_DESCRIPTION")
         End If
-        ptrObj = SmSession.ObjectStore.RetrieveObject(FCLass.ClassId, FirstPar.GetRecord(0).Value("CN_FAILURE_CAUSE"))
+        ptrObj = SmSession.ObjectStore.RetrieveObject(FCClass.ClassId, FirstPar.GetRecord(0).Value("CN_FAILURE_CAUSE"))
         If Not ptrObj Is Nothing Then
             FirstPar.GetRecord(0).ValueAsString("TDM_DESCRIPTION") += "-" & ptrObj.Data.Value("TDM_DESCRIPTION")
         End If

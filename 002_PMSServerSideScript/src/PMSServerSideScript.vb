@@ -370,9 +370,9 @@ Module PMSServerSideScript
         ' values of its children. Any child that is itself in this list must therefore be updated
         ' in an earlier pass. Reordering this query breaks the roll-up.
         For i = 0 To SmSimpleQuery.QueryResult.RecordCount - 1
-            Dim MyParent As String
+            Dim DurationFunction As String
             If SmSession.Database.DatabaseType = 4 Then
-                MyParent = GetDBOwner(SmSimpleQueryClone) & ".get_duration"
+                DurationFunction = GetDBOwner(SmSimpleQueryClone) & ".get_duration"
                 Sql_Stmt = "Update " & PMSTableName & ""
                 Sql_Stmt = Sql_Stmt & " set " & PMSTableName & ".cn_plan_start = x.cn_plan_start,"
                 Sql_Stmt = Sql_Stmt & " " & PMSTableName & ".cn_plan_end = x.cn_plan_end,"
@@ -389,7 +389,7 @@ Module PMSServerSideScript
                 ' Duration is recomputed from the rolled-up earliest start and latest end, not
                 ' summed from children. The highest child project id picks the calendar that
                 ' get_duration uses.
-                Sql_Stmt = Sql_Stmt & " " & MyParent & " ( max(b.cn_project_id)"
+                Sql_Stmt = Sql_Stmt & " " & DurationFunction & " ( max(b.cn_project_id)"
                 Sql_Stmt = Sql_Stmt & " , min(cn_plan_start), max(cn_plan_end) ) CN_TERM,"
                 ' Progress is the weighted sum of child progress, rounded to a whole number. For
                 ' example, weights 60 and 40 with progress 50 and 100 give 30 + 40 = 70.
@@ -496,23 +496,23 @@ EndPhase:
 
             If Not DepOfClass Is Nothing Then
                 Dim PMSDepOfTableName As String = DepOfClass.TableName
-                Dim SmSimpleQueryPostfunc As ISmSimpleQuery
-                SmSimpleQueryPostfunc = SmSession.ObjectStore.NewSimpleQuery
-                SmSimpleQueryPostfunc.RunQueryMode = RunQueryModeEnum.RQFromDatabase
+                Dim SmSimpleQueryDepOf As ISmSimpleQuery
+                SmSimpleQueryDepOf = SmSession.ObjectStore.NewSimpleQuery
+                SmSimpleQueryDepOf.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
                 Sql_Stmt = "SELECT CLASS_ID1, OBJECT_ID1, CN_WEIGHT FROM " & PMSDepOfTableName
                 Sql_Stmt = Sql_Stmt & " WHERE CLASS_ID = " & CStr(SmSession.MetaInfo.SmClassByName("PMS Dependent Of").ClassId)
                 Sql_Stmt = Sql_Stmt & " AND ((OBJECT_ID2 = " & ParentObject.ObjectId & " AND CLASS_ID2 = " & ParentObject.ClassId & "))"
-                SmSimpleQueryPostfunc.QueryResult.Clear()
-                SmSimpleQueryPostfunc.SelectStatement = Sql_Stmt
-                SmSimpleQueryPostfunc.Run()
+                SmSimpleQueryDepOf.QueryResult.Clear()
+                SmSimpleQueryDepOf.SelectStatement = Sql_Stmt
+                SmSimpleQueryDepOf.Run()
 
                 Dim k As Integer
                 Dim LinkedObject As ISmObject
 
-                For k = 0 To SmSimpleQueryPostfunc.QueryResult.RecordCount - 1
+                For k = 0 To SmSimpleQueryDepOf.QueryResult.RecordCount - 1
 
-                    LinkedObject = SmSession.ObjectStore.RetrieveObject(CShort(SmSimpleQueryPostfunc.QueryResult.ValueAsInteger("CLASS_ID1", k)), SmSimpleQueryPostfunc.QueryResult.ValueAsInteger("OBJECT_ID1", k))
+                    LinkedObject = SmSession.ObjectStore.RetrieveObject(CShort(SmSimpleQueryDepOf.QueryResult.ValueAsInteger("CLASS_ID1", k)), SmSimpleQueryDepOf.QueryResult.ValueAsInteger("OBJECT_ID1", k))
                     If LinkedObject Is Nothing Then
                         Throw New Exception(MyNlsUtility.GetTranslatedMessage(NLSLoc, "COMMON.MSG1", "Can't retrieve object."))
                     End If
@@ -520,11 +520,11 @@ EndPhase:
                     ' Cost is split evenly across all linked objects. For example, a cost of 900
                     ' with 3 links gives 300 each. With no links the loop never runs, so there is
                     ' no division by zero.
-                    LinkedObject.Data.value("CN_COST") = ParentObject.Data.value("CN_COST") / SmSimpleQueryPostfunc.QueryResult.RecordCount
-                    LinkedObject.Data.value("CN_PROGRESS") = ParentObject.Data.value("CN_PROGRESS")
-                    LinkedObject.Data.value("CN_RESULT_START") = ParentObject.Data.value("CN_RESULT_START")
-                    LinkedObject.Data.value("CN_RESULT_END") = ParentObject.Data.value("CN_RESULT_END")
-                    LinkedObject.Data.value("CN_TERM") = ParentObject.Data.value("CN_TERM")
+                    LinkedObject.Data.Value("CN_COST") = ParentObject.Data.Value("CN_COST") / SmSimpleQueryDepOf.QueryResult.RecordCount
+                    LinkedObject.Data.Value("CN_PROGRESS") = ParentObject.Data.Value("CN_PROGRESS")
+                    LinkedObject.Data.Value("CN_RESULT_START") = ParentObject.Data.Value("CN_RESULT_START")
+                    LinkedObject.Data.Value("CN_RESULT_END") = ParentObject.Data.Value("CN_RESULT_END")
+                    LinkedObject.Data.Value("CN_TERM") = ParentObject.Data.Value("CN_TERM")
                     ' The cloned behavior still skips confirmation and authorization checks, but
                     ' scripts are switched on for these linked-object updates.
                     SmBehavior.InvokeScripts = True
