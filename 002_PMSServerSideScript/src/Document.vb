@@ -45,6 +45,6 @@ ResultEnd:
 
         Next
 
-        Return 0
+        Return ErrorCodeEnum.err_OK
     End Function
 End Module

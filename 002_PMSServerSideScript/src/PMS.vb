@@ -137,11 +137,11 @@ Module PMS
         ' Plan and result ranges are checked separately. A start after its end aborts the update
         ' with the translated message; an unset result end (DateTime.MinValue) is not checked.
         If (tmpPlanStart > tmpPlanEnd) Then
-            Throw New Exception(MyNlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLLICENSE", "End date can't be earlier than start date") & " : ")
+            Throw New Exception(MyNlsUtility.GetTranslatedMessage(NLSLoc, "LBLLICENSE", "End date can't be earlier than start date") & " : ")
         End If
 
         If (tmpResultStart > tmpResultEnd AndAlso tmpResultEnd > DateTime.MinValue) Then
-            Throw New Exception(MyNlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "LBLLICENSE", "End date can't be earlier than start date") & " : ")
+            Throw New Exception(MyNlsUtility.GetTranslatedMessage(NLSLoc, "LBLLICENSE", "End date can't be earlier than start date") & " : ")
         End If
 
         '' Changes To Duration
@@ -157,7 +157,7 @@ Module PMS
             Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
             Dim sqlstr As String
             query = SmSession.ObjectStore.NewSimpleQuery()
-            query.RunQueryMode = 1
+            query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
             ' Type 4 is MS SQL and 2 is Oracle. The two statements differ only in string
             ' concatenation ('+' versus '||'); any other database aborts the update.
             If (SmSession.Database.DatabaseType = 4) Then
@@ -263,7 +263,7 @@ Module PMS
         Dim Beh As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
 
         Beh = SmSession.ObjectStore.DefaultBehavior.Clone
-        Beh.ConfirmOperations = 2
+        Beh.ConfirmOperations = ConfirmOperationEnum.ConfirmNo
         Beh.CheckLinksOnDelete = 2
         Beh.CheckAuthorization = False
         Beh.InvokeScripts = False
@@ -273,7 +273,7 @@ Module PMS
 
         Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         query = SmSession.ObjectStore.NewSimpleQuery()
-        query.RunQueryMode = 1
+        query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
         Dim sqlstr As String
 
@@ -328,12 +328,12 @@ Module PMS
                         ' Task assignment and predecessor rows are removed by SQL before the task
                         ' object. Each delete is committed only when ExecSQL3 returns 0.
                         sqlstr = "delete from pms_taskuser where cn_task_id = " & lngObjId
-                        If SmSession.DatabaseConnection.ExecSQL3(sqlstr) = 0 Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sqlstr) = DatabaseOperationResultEnum.DBOperationsSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
 
                         sqlstr = "delete from pms_prectask where cn_task_id = " & lngObjId
-                        If SmSession.DatabaseConnection.ExecSQL3(sqlstr) = 0 Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sqlstr) = DatabaseOperationResultEnum.DBOperationsSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -373,7 +373,7 @@ Module PMS
 
         Beh.CheckAuthorization = False
         Beh.CheckLinksOnDelete = 2
-        Beh.ConfirmOperations = 2
+        Beh.ConfirmOperations = ConfirmOperationEnum.ConfirmNo
         Beh.InvokeScripts = False
 
         Dim sqlstr As String
@@ -388,7 +388,7 @@ Module PMS
 
         Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         query = SmSession.ObjectStore.NewSimpleQuery()
-        query.RunQueryMode = 1
+        query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
         If oExpObj.SmClass.SuperClassId = SmSession.MetaInfo.SmClassByName("PMS").ClassId Then
             sqlstr = "select count(son_object_id) as cnt from pms_tree"
@@ -416,7 +416,7 @@ Module PMS
             oExpObj.DeleteEx(Beh)
         End If
 
-        Return 0
+        Return ReturnValueEnum.SM_SUCCESS
 
     End Function
 
@@ -439,7 +439,7 @@ Module PMS
 
         Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         query = SmSession.ObjectStore.NewSimpleQuery()
-        query.RunQueryMode = 1
+        query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
         senderobject = SmSession.ObjectStore.ObjectFromData(FirstPar.GetRecord(0), True)
         senderobject.Retrieve()
@@ -468,14 +468,14 @@ Module PMS
             As SmarTeam.Std.Interop.SmarTeam.SmartServerHook.ErrorCodeEnum
         Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         query = SmSession.ObjectStore.NewSimpleQuery()
-        query.RunQueryMode = 1
+        query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
         Dim Beh As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior, sqlstr, tablename As String
         Dim ScheduleClassId As Short
 
         Beh = SmSession.ObjectStore.DefaultBehavior.Clone
         Beh.CheckAuthorization = False
-        Beh.ConfirmOperations = 2
+        Beh.ConfirmOperations = ConfirmOperationEnum.ConfirmNo
         Beh.InvokeScripts = False
 
         Dim taskclassid As Short, result As SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum
@@ -544,7 +544,7 @@ Module PMS
         End If
 
         If txtoperation = "ADD_SCHEDULE" Or txtoperation = "ADDASCOPY_SCHEDULE" Then
-            Return (0)
+            Return ReturnValueEnum.SM_SUCCESS
         Else
             oPar = SmSession.ObjectStore.RetrieveObject(FirstPar.Value("PAR_CLASS_ID", 0), FirstPar.Value("PAR_OBJECT_ID", 0))
             oPar.Retrieve()
@@ -559,7 +559,7 @@ Module PMS
             If oPar.Data.Value("CN_PROJECT_ID") < 0 Then
                 Throw New Exception("No project was retrieved related with " & oPar.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & ". Please, synchronize project.")
             End If
-            Return (0)
+            Return ReturnValueEnum.SM_SUCCESS
         End If
     End Function
 
@@ -582,7 +582,7 @@ Module PMS
         Dim Beh As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior
 
         Beh = SmSession.ObjectStore.DefaultBehavior.Clone
-        Beh.ConfirmOperations = 2
+        Beh.ConfirmOperations = ConfirmOperationEnum.ConfirmNo
         Beh.CheckLinksOnDelete = 2
         Beh.CheckAuthorization = False
         Beh.InvokeScripts = False
@@ -616,7 +616,7 @@ Module PMS
         Dim strDbTable As String = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
 
         otherParQuery = SmSession.ObjectStore.NewSimpleQuery()
-        otherParQuery.RunQueryMode = 1
+        otherParQuery.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
         ' Finds Son's other parents in pms_tree besides Par.
         otherParStr = "select a.par_object_id, b.class_id from pms_tree a, " & strDbTable & " b"
@@ -688,7 +688,7 @@ Module PMS
         End If
 
 
-        Return (0)
+        Return ReturnValueEnum.SM_SUCCESS
     End Function
 
     Public Function After_Delete_PMSTree _
@@ -707,7 +707,7 @@ Module PMS
         ' Values saved by Before_Delete_PMSTree for this session; with no parent kept, there is
         ' nothing to roll up.
         If SmSession.GlobalData.Value("M1PAR_OBJECT_ID") = "" Then
-            Return 0
+            Return ReturnValueEnum.SM_SUCCESS
         End If
         obj = SmSession.ObjectStore.RetrieveObject(SmSession.GlobalData.Value("M1PAR_CLASS_ID"), SmSession.GlobalData.Value("M1PAR_OBJECT_ID"))
 
