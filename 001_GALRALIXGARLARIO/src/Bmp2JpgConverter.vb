@@ -6,7 +6,6 @@ Module Bmp2JpgConverter
 
     <STAThread()> _
     Public Sub Main()
-        Dim converter As New ImageConverter()
         Dim fileName As String
         Dim i As Integer
         ' Index 0 holds the program itself, so the path starts at index 1.

@@ -12,7 +12,7 @@ Module Document
         Behavior.ConfirmOperations = ConfirmOperationEnum.CnfPropagate
         ' Scripts are off so this update of the item fires no hooks.
         Behavior.InvokeScripts = False
-        Dim DocObject As ISmObject = SmSession.ObjectStore.RetrieveObject(CShort(FirstPar.ValueAsInteger("CLASS_ID", 0)), FirstPar.ValueAsInteger("OBJECT_ID", 0))
+        Dim DocObject As ISmObject = SmSession.ObjectStore.RetrieveObject(FirstPar.ValueAsInteger("CLASS_ID", 0), FirstPar.ValueAsInteger("OBJECT_ID", 0))
         Dim def As ISmQueryDefinition = DocObject.ObjectStore.NewQueryDefinition
         Dim selects = def.Select
         Dim roles = def.Roles

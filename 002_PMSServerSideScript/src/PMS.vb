@@ -24,9 +24,6 @@ Module PMS
 
         Dim ScheduleClassId As Integer
         ScheduleClassId = SmSession.MetaInfo.SmClassByName("Schedule").ClassId
-        Dim oPMS As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
-        Dim TaskClassId As Integer
-        TaskClassId = SmSession.MetaInfo.SmClassByName("Task").ClassId
 
         ' Adding a Schedule object marks a root add and clears the stored parent ids. Any other
         ' class marks ADD_SCHEDULE, which makes Before_Add_PMSTree skip its state and project
@@ -54,8 +51,6 @@ Module PMS
 
         ' Copied after the cost step so ThirdPar carries the added CN_COST header and value.
         ThirdPar.Copy(FirstPar)
-
-        oPMS = Nothing
 
         Before_Add_PMS = ReturnValueEnum.SM_SUCCESS
         Exit Function
@@ -437,10 +432,6 @@ Module PMS
 
         Dim senderobject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
 
-        Dim query As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
-        query = SmSession.ObjectStore.NewSimpleQuery()
-        query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
-
         senderobject = SmSession.ObjectStore.ObjectFromData(FirstPar.GetRecord(0), True)
         senderobject.Retrieve()
         If IsLastRevision(SmSession, senderobject, "Life Cycle") = 1 Then
@@ -470,19 +461,12 @@ Module PMS
         query = SmSession.ObjectStore.NewSimpleQuery()
         query.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
-        Dim Beh As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior, sqlstr, tablename As String
-        Dim ScheduleClassId As Short
-
-        Beh = SmSession.ObjectStore.DefaultBehavior.Clone
-        Beh.CheckAuthorization = False
-        Beh.ConfirmOperations = ConfirmOperationEnum.ConfirmNo
-        Beh.InvokeScripts = False
+        Dim sqlstr, tablename As String
 
         Dim taskclassid As Short, result As SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum
 
         taskclassid = SmSession.MetaInfo.SmClassByName("Task").ClassId
 
-        ScheduleClassId = SmSession.MetaInfo.SmClassByName("Schedule").ClassId
         tablename = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName
 
         If taskclassid = FirstPar.GetRecord(0).Value("CLASS_ID") Then

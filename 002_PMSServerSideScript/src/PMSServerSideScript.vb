@@ -170,10 +170,6 @@ Module PMSServerSideScript
         SmSimpleQuery.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
         If SmSession.Database.DatabaseType = 4 Then
-            Dim SmSimpleQuerySA As ISmSimpleQuery
-            SmSimpleQuerySA = SmSession.ObjectStore.NewSimpleQuery
-            SmSimpleQuerySA.RunQueryMode = RunQueryModeEnum.RQFromDatabase
-
             Sql_Stmt = "SELECT " & GetDBOwner(SmSimpleQuery) & ".get_duration( " & ObjectId
             ' Style 120 in convert reads the text as yyyy-mm-dd, which matches the Format pattern.
             ' The time of day is dropped, so durations count whole days.
@@ -205,10 +201,6 @@ Module PMSServerSideScript
         SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
         SmSimpleQuery.RunQueryMode = RunQueryModeEnum.RQFromDatabase
         If SmSession.Database.DatabaseType = 4 Then
-            Dim SmSimpleQuerySA As ISmSimpleQuery
-            SmSimpleQuerySA = SmSession.ObjectStore.NewSimpleQuery
-            SmSimpleQuerySA.RunQueryMode = RunQueryModeEnum.RQFromDatabase
-
             Sql_Stmt = "SELECT " & GetDBOwner(SmSimpleQuery) & ".get_end_date( " & ObjectId
             Sql_Stmt = Sql_Stmt & ", convert( datetime, '" & Format(StartDate, "yyyy-MM-dd") & "', 120 )"
             Sql_Stmt = Sql_Stmt & ", " & Duration & ") enddate from dual"
@@ -501,7 +493,7 @@ EndPhase:
                 SmSimpleQueryDepOf.RunQueryMode = RunQueryModeEnum.RQFromDatabase
 
                 Sql_Stmt = "SELECT CLASS_ID1, OBJECT_ID1, CN_WEIGHT FROM " & PMSDepOfTableName
-                Sql_Stmt = Sql_Stmt & " WHERE CLASS_ID = " & CStr(SmSession.MetaInfo.SmClassByName("PMS Dependent Of").ClassId)
+                Sql_Stmt = Sql_Stmt & " WHERE CLASS_ID = " & SmSession.MetaInfo.SmClassByName("PMS Dependent Of").ClassId
                 Sql_Stmt = Sql_Stmt & " AND ((OBJECT_ID2 = " & ParentObject.ObjectId & " AND CLASS_ID2 = " & ParentObject.ClassId & "))"
                 SmSimpleQueryDepOf.QueryResult.Clear()
                 SmSimpleQueryDepOf.SelectStatement = Sql_Stmt
@@ -512,7 +504,7 @@ EndPhase:
 
                 For k = 0 To SmSimpleQueryDepOf.QueryResult.RecordCount - 1
 
-                    LinkedObject = SmSession.ObjectStore.RetrieveObject(CShort(SmSimpleQueryDepOf.QueryResult.ValueAsInteger("CLASS_ID1", k)), SmSimpleQueryDepOf.QueryResult.ValueAsInteger("OBJECT_ID1", k))
+                    LinkedObject = SmSession.ObjectStore.RetrieveObject(SmSimpleQueryDepOf.QueryResult.ValueAsInteger("CLASS_ID1", k), SmSimpleQueryDepOf.QueryResult.ValueAsInteger("OBJECT_ID1", k))
                     If LinkedObject Is Nothing Then
                         Throw New Exception(MyNlsUtility.GetTranslatedMessage(NLSLoc, "COMMON.MSG1", "Can't retrieve object."))
                     End If
