@@ -144,7 +144,7 @@ Public Class CostSummary
                 ' The procedure writes the expanded structure into pms_expand for this user and
                 ' session name. The select below reads those rows by the same two keys, so this
                 ' call and its commit must run first.
-                Dim res As Integer = SmSession.DatabaseConnection.ExecSQL3(SqlString)
+                SmSession.DatabaseConnection.ExecSQL3(SqlString)
                 SmSession.DatabaseConnection.TransactionCommit()
 
                 SqlString = ""
@@ -235,8 +235,6 @@ Public Class CostSummary
                     Exit Sub
                 End If
 
-                Dim sRevision As String = SimpleQ.QueryResult.ValueAsString("REVISION", 0)
-
                 MMRecordList = New SmRecordList
                 MMRecordList2 = New SmRecordList
                 MMRecordList.AddHeader("TASK_NAME", 100, SmDataTypesEnum.smString)
@@ -246,20 +244,6 @@ Public Class CostSummary
                 Dim DocClassId As Integer = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "DOC_CLASS")).ClassId
 
                 Dim counter As Integer = 0
-                Dim iDocQuery As ISmQueryDefinition
-                Dim mDocQuery As ISmQueryDefinition
-
-                iDocQuery = SmSession.ObjectStore.NewQueryDefinition
-                iDocQuery.Roles.Add(0, "L")
-                iDocQuery.Select.Add("OBJECT_ID", "S", False)
-                iDocQuery.Select.Add("CLASS_ID", "S", False)
-                iDocQuery.RecordLimit = 1000
-
-                mDocQuery = SmSession.ObjectStore.NewQueryDefinition
-                mDocQuery.Roles.Add(0, "L")
-                mDocQuery.Select.Add("OBJECT_ID", "S", False)
-                mDocQuery.Select.Add("CLASS_ID", "S", False)
-                mDocQuery.RecordLimit = 1000
 
                 dtOutput = New DataTable("tblOutput")
                 dtOutput.Columns.Add("No", GetType(System.String))

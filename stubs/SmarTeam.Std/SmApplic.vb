@@ -295,7 +295,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     Public Class ISmQueryDefinition
         Public ReadOnly Property Roles As New ISmRoles
         Public ReadOnly Property [Select] As New ISmSelectList
-        Public Property RecordLimit As Integer
     End Class
 
     Public Class ISmCompositeObject
@@ -464,8 +463,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim link As ISmClass = roles.Find(Function(c) Session.MetaInfo.Columns(c.TableName).ContainsKey("object_id1"))
             Dim other As ISmClass = roles.Find(Function(c) c IsNot link)
             Dim rows As SmRecordList = Database.Query("select object_id, class_id1, object_id1, class_id2, object_id2 from " & link.TableName &
-                                                      " where class_id = @p0 and ((class_id1 = @p1 and object_id1 = @p2) or (class_id2 = @p1 and object_id2 = @p2))" &
-                                                      If(Definition.RecordLimit > 0, " limit " & Definition.RecordLimit, ""),
+                                                      " where class_id = @p0 and ((class_id1 = @p1 and object_id1 = @p2) or (class_id2 = @p1 and object_id2 = @p2))",
                                                       link.ClassId, ClassId, ObjectId)
             Dim result As New ISmCompositeObjects
             For i As Integer = 0 To rows.RecordCount - 1
