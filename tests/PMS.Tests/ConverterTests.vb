@@ -19,7 +19,7 @@ Public Class ConverterTests
         Return dir
     End Function
 
-    ' Job 1: a path with a space arrives as two arguments; the JPEG keeps the picture and its size.
+    ' A path with a space arrives as two arguments; the JPEG keeps the picture and its size.
     <Fact>
     Public Sub Converts_Bmp_To_Jpg_Beside_It()
         Dim dir As String = TempDir()

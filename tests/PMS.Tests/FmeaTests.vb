@@ -1,11 +1,11 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 14 and 15: the FMEA element's description and risk priority numbers.
+''' The FMEA element's description and risk priority numbers.
 ''' </summary>
 Public Class FmeaTests
 
-    ' Job 14: 8 x 5 x 3 = 120; a revised occurrence of 0 makes the revised RPN 0.
+    ' 8 x 5 x 3 = 120; a revised occurrence of 0 makes the revised RPN 0.
     <Fact>
     Public Sub Before_Add_FMEAElement_Describes_And_Rates_The_Element()
         Dim session = NewSession()
@@ -19,7 +19,7 @@ Public Class FmeaTests
         Assert.Equal(0, row.Value("cn_rev_rpn", 0))
     End Sub
 
-    ' Job 15: from the stored element and the values the update brings; with no failure cause,
+    ' From the stored element and the values the update brings; with no failure cause,
     ' neither it nor its dash is there.
     <Fact>
     Public Sub Before_Update_FMEAElement_Describes_And_Rates_The_Stored_Element()

@@ -3,7 +3,7 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports Xunit
 
 ''' <summary>
-''' Job 16: the helper calls of the script library.
+''' The helper calls of the script library.
 ''' </summary>
 Public Class HelperTests
 

@@ -1,11 +1,10 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 2 to 13: each hook run through the host program on rows the test made.
+''' Each hook run through the host program on rows the test made.
 ''' </summary>
 Public Class HookTests
 
-    ' Job 2
     <Fact>
     Public Sub Before_Add_PMS_Marks_The_Add_And_Derives_The_Cost()
         Dim session = NewSession()
@@ -19,7 +18,6 @@ Public Class HookTests
         Assert.Equal(70D, Pms(session, t, "cn_cost"))
     End Sub
 
-    ' Job 3
     <Fact>
     Public Sub After_Add_PMS_Keeps_The_Added_Object()
         Dim session = NewSession()
@@ -28,7 +26,7 @@ Public Class HookTests
         Assert.Equal(t, CInt(session.GlobalData.Value("LAST_OPER_OBJECTID")))
     End Sub
 
-    ' Job 4: ten working days; labour = 5 result days x 50 (stored progress) x 80 x 300 / 10000.
+    ' Ten working days; labour = 5 result days x 50 (stored progress) x 80 x 300 / 10000.
     <Fact>
     Public Sub Before_Update_PMS_Computes_Term_And_Costs_Of_A_Task()
         Dim session = NewSession()
@@ -58,7 +56,7 @@ Public Class HookTests
         Assert.Equal(0, LastCode)
     End Sub
 
-    ' Job 5: T1 at 50 % and T2 at 100 % give 60 x 50 % + 40 x 100 % = 70 % on P and on the schedule.
+    ' T1 at 50 % and T2 at 100 % give 60 x 50 % + 40 x 100 % = 70 % on P and on the schedule.
     <Fact>
     Public Sub After_Update_Task_Rolls_Up_To_Every_Ancestor()
         Dim session = NewSession()
@@ -100,7 +98,6 @@ Public Class HookTests
         Assert.Equal(200D, Pms(session, dependent, "cn_cost"))
     End Sub
 
-    ' Job 6
     <Fact>
     Public Sub Instead_Delete_PMS_Removes_A_Schedule_With_Its_Subtree()
         Dim session = NewSession()
@@ -119,7 +116,6 @@ Public Class HookTests
                                        " + (select count(*) from pms_expand where session_name = '" & session.SessionName & "') as n").Value("n", 0))
     End Sub
 
-    ' Job 7
     <Fact>
     Public Sub Before_Lifecycle_PMS_Refuses_All_But_The_Latest_Revision()
         Dim session = NewSession()
@@ -132,7 +128,6 @@ Public Class HookTests
         Assert.Equal(3, Pms(session, second, "state"))
     End Sub
 
-    ' Job 8
     <Fact>
     Public Sub After_LifeCycle_PMS_Copies_The_User_Assignments()
         Dim session = NewSession()
@@ -144,7 +139,6 @@ Public Class HookTests
         Assert.Equal(70D, copied.Value("cn_prate", 0))
     End Sub
 
-    ' Job 9
     <Fact>
     Public Sub Before_Add_PMSTree_Refuses_Closed_Or_Unsynchronised_Parents()
         Dim session = NewSession()
@@ -161,7 +155,6 @@ Public Class HookTests
         Assert.Equal(1, Rows(session, "select object_id from pms_tree where object_id1 = " & released).RecordCount)
     End Sub
 
-    ' Job 10
     <Fact>
     Public Sub After_Add_PMSTree_Joins_The_Child_To_Its_Parent()
         Dim session = NewSession()
@@ -184,7 +177,7 @@ Public Class HookTests
         Assert.Equal("0103", Pms(session, third, "cn_wbs_code"))
     End Sub
 
-    ' Job 11: the schedule is rebuilt from P, the parent of the removed link.
+    ' The schedule is rebuilt from P, the parent of the removed link.
     <Fact>
     Public Sub Deleting_A_Tree_Link_Rolls_Up_From_Its_Parent()
         Dim session = NewSession()
@@ -197,7 +190,7 @@ Public Class HookTests
         Assert.Equal(300D, Pms(session, ids(0), "cn_cost"))
     End Sub
 
-    ' Job 12: T1 0 + 30 = 30, T2 100 + 30 capped at 100; P = 60 x 30 % + 40 x 100 % = 58.
+    ' T1 0 + 30 = 30, T2 100 + 30 capped at 100; P = 60 x 30 % + 40 x 100 % = 58.
     <Fact>
     Public Sub After_Release_Doc_Adds_Each_Link_Weight_To_Progress()
         Dim session = NewSession()
@@ -216,7 +209,6 @@ Public Class HookTests
         Assert.Contains("error: Can't get Weight", Run(session, "release", "Document", CStr(unweighted), "--after=After_Release_Doc"))
     End Sub
 
-    ' Job 13
     <Fact>
     Public Sub After_Update_Pjt_Renames_The_Projects_Schedule()
         Dim session = NewSession()

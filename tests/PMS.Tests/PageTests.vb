@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' Jobs 17 to 19: the pages as served by 003_PMS/serve.sh.
+''' The pages as served by 003_PMS/serve.sh.
 ''' </summary>
 Public Class PageTests
     Private Shared ReadOnly Site As String = If(Environment.GetEnvironmentVariable("PMS_WEB_URL"), "http://127.0.0.1:8080/")
@@ -14,7 +14,6 @@ Public Class PageTests
         Return Regex.Match(Html, "id=""" & Name & """ value=""([^""]*)""").Groups(1).Value
     End Function
 
-    ' Job 17
     <Fact>
     Public Sub DatePicker_Hands_The_Picked_Day_To_FnSetDate()
         Using client As New WebClient
@@ -29,7 +28,6 @@ Public Class PageTests
         End Using
     End Sub
 
-    ' Job 18
     <Fact>
     Public Sub DefaultCockpit_Opens_With_Its_Markup()
         Using client As New WebClient
@@ -37,7 +35,7 @@ Public Class PageTests
         End Using
     End Sub
 
-    ' Job 19: the licence stand-in refuses, so the page stops at the check with its alert.
+    ' The licence stand-in refuses, so the page stops at the check with its alert.
     <Fact>
     Public Sub CostSummary_Stops_At_The_Licence_Check()
         Using client As New WebClient
